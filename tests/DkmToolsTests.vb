@@ -164,14 +164,25 @@ Public Class DkmToolsTests
     End Sub
 
     <Fact>
-    Public Sub GetDxfFilesGivesNothingWhenCancelled()
-        Using Closer As New Timer With {.Interval = 200}
-            AddHandler Closer.Tick, Sub()
-                                        For Each Dialog As Form In Application.OpenForms
-                                            Dialog.Close() : Exit For
-                                        Next
-                                    End Sub
-            Closer.Start()
+    Public Sub GetDxfFilesSavesChosenFolderAndGivesNothingWhenCancelled()
+        Dim FileName As String = WriteFile("a.dxf", Entities)
+        Dim Choose As Boolean = True
+        Using Chooser As New Timer With {.Interval = 300}
+            AddHandler Chooser.Tick, Sub()
+                                         For Each Dialog As Form In Application.OpenForms
+                                             If Choose Then
+                                                 Dialog.Controls.OfType(Of ComboBox).First(Function(Box) Box.GetType() Is GetType(ComboBox) AndAlso Box.Text = "").Text = FileName
+                                                 Dialog.AcceptButton.PerformClick()
+                                             Else
+                                                 Dialog.Close()
+                                             End If
+                                             Exit For
+                                         Next
+                                     End Sub
+            Chooser.Start()
+            Assert.Equal({FileName}, DkmToolsLoad.DkmToolsCommands.getDxfFiles(Folder))
+            Assert.Equal(Folder, My.Settings.DkmIN_ImportPathPrevious)
+            Choose = False
             Assert.Null(DkmToolsLoad.DkmToolsCommands.getDxfFiles(Folder))
         End Using
     End Sub
