@@ -72,7 +72,7 @@ Public Class DkmTools
                 Dim AllTextContent As String = ""
                 Try
                     ' Lesen der Ursprungsdatei
-                    Dim AllText As String = My.Computer.FileSystem.ReadAllText(FileName, System.Text.Encoding.UTF7)
+                    Dim AllText As String = My.Computer.FileSystem.ReadAllText(FileName, System.Text.Encoding.Default)
                     ' The first occurrence of ENTITIES anywhere in the text marks the cut, so
                     ' everything from that word to the end of the file, including later
                     ' sections, is kept.
@@ -232,8 +232,8 @@ Public Class DkmTools
 
     ''' <summary>
     ''' Imports one DXF file into AcadDoc, reducing it first unless DkmFileIsReduced is set. It
-    ''' returns False only when an exception occurs during the import. A file that does not
-    ''' exist is skipped and still returns True.
+    ''' returns False when the reduction fails or an exception occurs during the import. A
+    ''' file that does not exist is skipped and still returns True.
     ''' </summary>
     Public Shared Function insertDkm(ByRef AcadDoc As Autodesk.AutoCAD.ApplicationServices.Document, ByRef TrAct As Autodesk.AutoCAD.DatabaseServices.Transaction, ByVal DkmFileName As String, ByVal DkmFileIsReduced As Boolean, ByVal ZoomExtents As Boolean, Optional ByVal ImportViaLISP As Boolean = True) As Boolean
         Dim RetVal As Boolean = True
@@ -249,11 +249,12 @@ Public Class DkmTools
 
             Dim ReducedFile As String = DkmFileName
             Try
-                ' When the reduction fails, ReducedFile is an empty string and the import
-                ' below works with that path.
+                ' When the reduction fails, ReducedFile is an empty string and nothing is
+                ' imported.
                 If Not DkmFileIsReduced Then ReducedFile = reduceToEntities(DkmFileName, True)
-                ' Undo recording is off only while the import runs; it is switched back on at
-                ' the end of the Try.
+                If ReducedFile.Length = 0 Then Return False
+                ' Undo recording is off only while the import runs; it is switched back on in
+                ' the Finally.
                 AcadDoc.Database.DisableUndoRecording(True)
                 If ImportViaLISP Then
                     ' LispTxt is built but not used; the command is sent through
@@ -274,11 +275,11 @@ Public Class DkmTools
                 End If
                 GC.Collect()
                 GC.WaitForPendingFinalizers()
-                AcadDoc.Database.DisableUndoRecording(False)
             Catch ex As Exception
                 TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd("Unbekannter Fehler", "TORTERIO.HMap.HMapDKM.insertDkm", Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.AllMsgTypes, False, Nothing)
                 RetVal = False
             Finally
+                AcadDoc.Database.DisableUndoRecording(False)
                 ' Only a reduced copy made by this call is deleted; a file passed in as
                 ' already reduced is kept.
                 If Not DkmFileIsReduced AndAlso My.Computer.FileSystem.FileExists(ReducedFile) Then My.Computer.FileSystem.DeleteFile(ReducedFile)
@@ -350,7 +351,7 @@ Public Class DkmTools
             If Not IsNothing(DxfFilesArr) AndAlso DxfFilesArr.GetLength(0) > 0 Then
                 Dim AcadDoc As Autodesk.AutoCAD.ApplicationServices.Document = TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcadDocument_Current
 
-                Dim AcadDocLock As Autodesk.AutoCAD.ApplicationServices.DocumentLock = AcadDoc.LockDocument
+                Dim AcadDocLock As Autodesk.AutoCAD.ApplicationServices.DocumentLock = Nothing
                 Dim Trans As Autodesk.AutoCAD.DatabaseServices.Transaction = Nothing
                 Dim StatusForm As F_DkmImportStatus = Nothing
                 Dim Varible_EXPERT As Integer = 0

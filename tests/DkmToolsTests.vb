@@ -4,7 +4,7 @@ Imports TORTERIO.TORTERIOTools
 
 Public Class DkmToolsTests
 
-    Private Const Entities As String = "  0" & vbCrLf & "SECTION" & vbCrLf & "  2" & vbCrLf & "ENTITIES" & vbCrLf & "  0" & vbCrLf & "LINE" & vbCrLf & "330" & vbCrLf & "1F" & vbCrLf & "  8" & vbCrLf & "0" & vbCrLf & "  0" & vbCrLf & "TEXT" & vbCrLf & " 330" & vbCrLf & "2A" & vbCrLf & "  1" & vbCrLf & "abc" & vbCrLf & "  0" & vbCrLf & "ENDSEC" & vbCrLf & "  0" & vbCrLf & "EOF" & vbCrLf
+    Private Const Entities As String = "  0" & vbCrLf & "SECTION" & vbCrLf & "  2" & vbCrLf & "ENTITIES" & vbCrLf & "  0" & vbCrLf & "LINE" & vbCrLf & "330" & vbCrLf & "1F" & vbCrLf & "  8" & vbCrLf & "0" & vbCrLf & "  0" & vbCrLf & "TEXT" & vbCrLf & " 330" & vbCrLf & "2A" & vbCrLf & "  1" & vbCrLf & "Grundstück +1,5" & vbCrLf & "  0" & vbCrLf & "ENDSEC" & vbCrLf & "  0" & vbCrLf & "EOF" & vbCrLf
     Private Const Header As String = "  0" & vbCrLf & "SECTION" & vbCrLf & "  2" & vbCrLf & "HEADER" & vbCrLf & "  0" & vbCrLf & "ENDSEC" & vbCrLf
     Private ReadOnly Folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
     Private ReadOnly Doc As Document = New Document()
@@ -61,7 +61,7 @@ Public Class DkmToolsTests
         Assert.Contains("Kein (gültiges) Verzeichnis angegeben", Output)
         Assert.Contains("Keine DXF-Dateien in angegebenem Verzeichnis vorhanden", Output)
         Assert.Contains("Fehler bei Datei " & Path.Combine(Folder, "ohne.dxf"), Output)
-        Assert.Contains("Unbekannter Fehler", Output)
+        Assert.Contains("Fehler beim Einlesen der Datei", Output)
         Assert.Contains("Verzeichniseingabe abgebrochen", Output)
     End Sub
 
@@ -103,8 +103,9 @@ Public Class DkmToolsTests
         Assert.True(DkmTools.insertDkm(Doc, Nothing, Path.Combine(Folder, "fehlt.dxf"), False, False, False))
         Dim LastID As Long = MessagesLastID(TORTERIOMessaging.MsgTypes.AllMsgTypes)
         Core.Application.SetSystemVariable("EXPERT", 2)
-        Assert.False(DkmTools.insertDkm(Doc, Nothing, WriteFile("ohne.dxf", Header), False, False, True))
+        Assert.False(DkmTools.insertDkm(Doc, Nothing, WriteFile("ohne.dxf", Header), True, False, True))
         Assert.Equal(2, Core.Application.GetSystemVariable("EXPERT"))
+        Assert.False(Doc.Database.UndoRecordingDisabled)
         Assert.Equal(2, Doc.Database.ModelSpace.Count)
         Assert.Contains("Unbekannter Fehler", Captured(Sub() MessagesShow(LastID, TORTERIOMessaging.MsgTypes.AllMsgTypes, Nothing, False, False)))
     End Sub
@@ -113,7 +114,7 @@ Public Class DkmToolsTests
     Public Sub ReduceToEntitiesKeepsEntitiesWithout330Pairs()
         Dim Reduced As String = DkmTools.reduceToEntities(WriteFile("a.dxf", "  0" & vbCrLf & "SECTION" & vbCrLf & "  2" & vbCrLf & "HEADER" & vbCrLf & "  9" & vbCrLf & "$ACADVER" & vbCrLf & "  0" & vbCrLf & "ENDSEC" & vbCrLf & Entities), True)
         Assert.Equal(Path.Combine(Folder, "a.EntOnly.dxf"), Reduced)
-        Assert.Equal("  0" & vbCrLf & "SECTION" & vbCrLf & "  2" & vbCrLf & "ENTITIES" & vbCrLf & "  0" & vbCrLf & "LINE" & vbCrLf & "  8" & vbCrLf & "0" & vbCrLf & "  0" & vbCrLf & "TEXT" & vbCrLf & "  1" & vbCrLf & "abc" & vbCrLf & "  0" & vbCrLf & "ENDSEC" & vbCrLf & "  0" & vbCrLf & "EOF" & vbCrLf, File.ReadAllText(Reduced))
+        Assert.Equal("  0" & vbCrLf & "SECTION" & vbCrLf & "  2" & vbCrLf & "ENTITIES" & vbCrLf & "  0" & vbCrLf & "LINE" & vbCrLf & "  8" & vbCrLf & "0" & vbCrLf & "  0" & vbCrLf & "TEXT" & vbCrLf & "  1" & vbCrLf & "Grundstück +1,5" & vbCrLf & "  0" & vbCrLf & "ENDSEC" & vbCrLf & "  0" & vbCrLf & "EOF" & vbCrLf, File.ReadAllText(Reduced))
     End Sub
 
     <Fact>
