@@ -242,10 +242,10 @@ Public Class DkmTools
             ' EXPERT and INSUNITS are overridden only for the import and restored in the
             ' Finally, even when the import fails.
             Dim Varible_EXPERT As Integer = CInt(Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("EXPERT"))
-            Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("EXPERT", Integer.Parse("5"))
+            Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("EXPERT", 5)
 
             Dim Varible_INSUNITS As Integer = CInt(Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("INSUNITS"))
-            Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("INSUNITS", Integer.Parse("6"))
+            Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("INSUNITS", 6)
 
             Dim ReducedFile As String = DkmFileName
             Try
@@ -283,8 +283,8 @@ Public Class DkmTools
                 ' Only a reduced copy made by this call is deleted; a file passed in as
                 ' already reduced is kept.
                 If Not DkmFileIsReduced AndAlso My.Computer.FileSystem.FileExists(ReducedFile) Then My.Computer.FileSystem.DeleteFile(ReducedFile)
-                Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("INSUNITS", Integer.Parse(Varible_INSUNITS.ToString))
-                Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("EXPERT", Integer.Parse(Varible_EXPERT.ToString))
+                Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("INSUNITS", Varible_INSUNITS)
+                Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("EXPERT", Varible_EXPERT)
             End Try
         End If
         Return RetVal
@@ -362,7 +362,7 @@ Public Class DkmTools
                     Varible_EXPERT = CInt(Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("EXPERT"))
                     ' EXPERT stays raised for the template insertion and the whole import
                     ' loop; the value read here is written back in the Finally.
-                    Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("EXPERT", Integer.Parse("5"))
+                    Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("EXPERT", 5)
 
                     StatusForm = New F_DkmImportStatus()
                     ' The form is told the total file count so that it can show progress as
@@ -430,7 +430,7 @@ Public Class DkmTools
                 Finally
                     ' Restores EXPERT whatever happened in the Try, including a failed
                     ' template insertion.
-                    Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("EXPERT", Integer.Parse(Varible_EXPERT.ToString))
+                    Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("EXPERT", Varible_EXPERT)
                     If Not IsNothing(Trans) Then
                         Trans.Dispose() : AcadDoc = Nothing
                     End If
