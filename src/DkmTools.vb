@@ -33,7 +33,6 @@ Public Class DkmTools
             ' suffix, e.g. C:\dkm\a.dxf becomes C:\dkm\a.EntOnly.dxf.
             Dim EntOnlyFile As String = Left(FileName, FileName.Length - 4) & ".EntOnly.dxf"
             Dim AutoReplace As Boolean = AutoReplace_EntOnlyFile
-            Dim AutoDeleteHMapFiles As Boolean = True
             Dim NewDirectory As String = My.Computer.FileSystem.GetFileInfo(FileName).DirectoryName
 
             ' Prüfen, ob Schreibzugriff möglich ist
@@ -167,7 +166,6 @@ Public Class DkmTools
         Dim AcadDoc As Autodesk.AutoCAD.ApplicationServices.Document = Nothing
         Dim AcadDocLock As Autodesk.AutoCAD.ApplicationServices.DocumentLock = Nothing
         Dim TRact As Autodesk.AutoCAD.DatabaseServices.Transaction = Nothing
-        Dim BTR As Autodesk.AutoCAD.DatabaseServices.BlockTableRecord = Nothing
 
         Try
             AcadDoc = TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcadDocument_Current
@@ -257,9 +255,6 @@ Public Class DkmTools
                 ' the Finally.
                 AcadDoc.Database.DisableUndoRecording(True)
                 If ImportViaLISP Then
-                    ' LispTxt is built but not used; the command is sent through
-                    ' Editor.Command below.
-                    Dim LispTxt As String = "(command ""_.dxfin"" """ & Replace(ReducedFile, "\", "/") & """)"
                     ' Backslashes become forward slashes in the path passed to DXFIN; the path
                     ' itself is unchanged.
                     Dim CmdParams() As Object = {"_.DXFIN", Replace(ReducedFile, "\", "/")}
@@ -344,7 +339,7 @@ Public Class DkmTools
         Dim TemplateFile As String
 
         TemplateFile = DkmToolsLoad.DkmToolsCommands.TemplateFile
-        If Not IsNothing(TemplateFile) AndAlso DkmToolsLoad.DkmToolsCommands.TemplateFile.Trim.Length > 0 AndAlso My.Computer.FileSystem.FileExists(TemplateFile) Then
+        If Not IsNothing(TemplateFile) AndAlso TemplateFile.Trim.Length > 0 AndAlso My.Computer.FileSystem.FileExists(TemplateFile) Then
             ' The file choice starts from the import path saved in the settings.
             Dim DxfFilesArr() As String = DkmToolsLoad.DkmToolsCommands.getDxfFiles(My.Settings.DkmIN_ImportPathPrevious)
 
@@ -357,7 +352,6 @@ Public Class DkmTools
                 Dim Varible_EXPERT As Integer = 0
 
                 Try
-                    AcadDoc = TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcadDocument_Current
                     AcadDocLock = AcadDoc.LockDocument
                     Varible_EXPERT = CInt(Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("EXPERT"))
                     ' EXPERT stays raised for the template insertion and the whole import
@@ -388,7 +382,6 @@ Public Class DkmTools
                                 ' skipped.
                                 If ass.Location.ToUpper.EndsWith("\HMAP.DLL") Then
                                     FndHMapDll = True
-                                    Dim ModuleColl() As System.Reflection.Module = ass.GetModules
                                     Exit For
                                 End If
                             Catch ex As Exception
