@@ -101,39 +101,39 @@ Public Class DkmTools
                         ' too, so each 330 code/value pair leaves the file.
                         If AllText.IndexOf(vbCrLf & "330" & vbCrLf) > 0 Then
                             ' zu spezielle Standard-DXF Texte wie "ACAD_PROXY_OBJECT.950" beim Import entfernen
-                            Dim Arr1() As String = Split(AllText, vbCrLf & "330" & vbCrLf)
+                            Dim Segments() As String = Split(AllText, vbCrLf & "330" & vbCrLf)
                             ' Sized for the worst case with no segment dropped; the unused
                             ' tail is trimmed after the loop.
-                            Dim Arr2(Arr1.GetLength(0) - 1) As String
-                            Dim i2 As Integer = 0
-                            For i1 As Integer = Arr1.GetLowerBound(0) To Arr1.GetUpperBound(0)
+                            Dim KeptSegments(Segments.GetLength(0) - 1) As String
+                            Dim iKept As Integer = 0
+                            For iSegment As Integer = Segments.GetLowerBound(0) To Segments.GetUpperBound(0)
                                 ' The first segment is the text before any 330 code and is
                                 ' kept unchanged.
-                                If i1 = 0 Then
-                                    Arr2(i2) = Arr1(i1)
+                                If iSegment = 0 Then
+                                    KeptSegments(iKept) = Segments(iSegment)
                                 Else
-                                    Dim Txt As String = Arr1(i1)
-                                    If Txt.IndexOf(vbCrLf) > 0 Then
+                                    Dim Segment As String = Segments(iSegment)
+                                    If Segment.IndexOf(vbCrLf) > 0 Then
                                         ' Mid is 1-based while IndexOf is 0-based, so adding 3
                                         ' skips the value and its CRLF: for "1F" & vbCrLf &
                                         ' "100…", IndexOf is 2 and Mid starts at 5, giving
                                         ' "100…".
-                                        Arr2(i2) = Mid(Txt, Txt.IndexOf(vbCrLf) + 3)
+                                        KeptSegments(iKept) = Mid(Segment, Segment.IndexOf(vbCrLf) + 3)
                                     Else
                                         ' A segment with no CRLF after its first character
                                         ' holds no later line, so the whole segment is dropped
                                         ' and its slot is reused by stepping the index back.
-                                        i2 -= 1
+                                        iKept -= 1
                                     End If
                                 End If
-                                i2 += 1
+                                iKept += 1
                             Next
-                            ' Shrinks the array to the i2 slots filled, so Join adds no empty
+                            ' Shrinks the array to the iKept slots filled, so Join adds no empty
                             ' trailing lines; when nothing was dropped the size already fits.
-                            If i2 < Arr2.GetLength(0) Then ReDim Preserve Arr2(i2 - 1)
+                            If iKept < KeptSegments.GetLength(0) Then ReDim Preserve KeptSegments(iKept - 1)
                             ' Rejoining with CRLF puts back the line break that the split
                             ' consumed before each 330 code.
-                            AllText = Join(Arr2, vbCrLf)
+                            AllText = Join(KeptSegments, vbCrLf)
                         End If
 
                         ' The result is written in the system's default ANSI encoding and
@@ -239,10 +239,10 @@ Public Class DkmTools
         If My.Computer.FileSystem.FileExists(DkmFileName) Then
             ' EXPERT and INSUNITS are overridden only for the import and restored in the
             ' Finally, even when the import fails.
-            Dim Varible_EXPERT As Integer = CInt(Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("EXPERT"))
+            Dim Variable_EXPERT As Integer = CInt(Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("EXPERT"))
             Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("EXPERT", 5)
 
-            Dim Varible_INSUNITS As Integer = CInt(Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("INSUNITS"))
+            Dim Variable_INSUNITS As Integer = CInt(Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("INSUNITS"))
             Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("INSUNITS", 6)
 
             Dim ReducedFile As String = DkmFileName
@@ -278,8 +278,8 @@ Public Class DkmTools
                 ' Only a reduced copy made by this call is deleted; a file passed in as
                 ' already reduced is kept.
                 If Not DkmFileIsReduced AndAlso My.Computer.FileSystem.FileExists(ReducedFile) Then My.Computer.FileSystem.DeleteFile(ReducedFile)
-                Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("INSUNITS", Varible_INSUNITS)
-                Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("EXPERT", Varible_EXPERT)
+                Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("INSUNITS", Variable_INSUNITS)
+                Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("EXPERT", Variable_EXPERT)
             End Try
         End If
         Return RetVal
@@ -349,11 +349,11 @@ Public Class DkmTools
                 Dim AcadDocLock As Autodesk.AutoCAD.ApplicationServices.DocumentLock = Nothing
                 Dim Trans As Autodesk.AutoCAD.DatabaseServices.Transaction = Nothing
                 Dim StatusForm As F_DkmImportStatus = Nothing
-                Dim Varible_EXPERT As Integer = 0
+                Dim Variable_EXPERT As Integer = 0
 
                 Try
                     AcadDocLock = AcadDoc.LockDocument
-                    Varible_EXPERT = CInt(Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("EXPERT"))
+                    Variable_EXPERT = CInt(Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("EXPERT"))
                     ' EXPERT stays raised for the template insertion and the whole import
                     ' loop; the value read here is written back in the Finally.
                     Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("EXPERT", 5)
@@ -423,7 +423,7 @@ Public Class DkmTools
                 Finally
                     ' Restores EXPERT whatever happened in the Try, including a failed
                     ' template insertion.
-                    Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("EXPERT", Varible_EXPERT)
+                    Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("EXPERT", Variable_EXPERT)
                     If Not IsNothing(Trans) Then
                         Trans.Dispose() : AcadDoc = Nothing
                     End If
