@@ -1,4 +1,4 @@
-' One test a job, through the plug-in's own code, then the rules and error paths they rest on.
+' One test per command, through the plug-in's own code, then the rules and error paths they rest on.
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports TORTERIO.TORTERIOTools
 
