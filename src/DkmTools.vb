@@ -239,10 +239,10 @@ Public Class DkmTools
         If My.Computer.FileSystem.FileExists(DkmFileName) Then
             ' EXPERT and INSUNITS are overridden only for the import and restored in the
             ' Finally, even when the import fails.
-            Dim Variable_EXPERT As Integer = CInt(Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("EXPERT"))
+            Dim Varible_EXPERT As Integer = CInt(Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("EXPERT"))
             Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("EXPERT", 5)
 
-            Dim Variable_INSUNITS As Integer = CInt(Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("INSUNITS"))
+            Dim Varible_INSUNITS As Integer = CInt(Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("INSUNITS"))
             Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("INSUNITS", 6)
 
             Dim ReducedFile As String = DkmFileName
@@ -278,8 +278,8 @@ Public Class DkmTools
                 ' Only a reduced copy made by this call is deleted; a file passed in as
                 ' already reduced is kept.
                 If Not DkmFileIsReduced AndAlso My.Computer.FileSystem.FileExists(ReducedFile) Then My.Computer.FileSystem.DeleteFile(ReducedFile)
-                Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("INSUNITS", Variable_INSUNITS)
-                Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("EXPERT", Variable_EXPERT)
+                Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("INSUNITS", Varible_INSUNITS)
+                Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("EXPERT", Varible_EXPERT)
             End Try
         End If
         Return RetVal
@@ -349,11 +349,11 @@ Public Class DkmTools
                 Dim AcadDocLock As Autodesk.AutoCAD.ApplicationServices.DocumentLock = Nothing
                 Dim Trans As Autodesk.AutoCAD.DatabaseServices.Transaction = Nothing
                 Dim StatusForm As F_DkmImportStatus = Nothing
-                Dim Variable_EXPERT As Integer = 0
+                Dim Varible_EXPERT As Integer = 0
 
                 Try
                     AcadDocLock = AcadDoc.LockDocument
-                    Variable_EXPERT = CInt(Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("EXPERT"))
+                    Varible_EXPERT = CInt(Autodesk.AutoCAD.ApplicationServices.Core.Application.GetSystemVariable("EXPERT"))
                     ' EXPERT stays raised for the template insertion and the whole import
                     ' loop; the value read here is written back in the Finally.
                     Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("EXPERT", 5)
@@ -423,7 +423,7 @@ Public Class DkmTools
                 Finally
                     ' Restores EXPERT whatever happened in the Try, including a failed
                     ' template insertion.
-                    Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("EXPERT", Variable_EXPERT)
+                    Autodesk.AutoCAD.ApplicationServices.Core.Application.SetSystemVariable("EXPERT", Varible_EXPERT)
                     If Not IsNothing(Trans) Then
                         Trans.Dispose() : AcadDoc = Nothing
                     End If
